@@ -131,7 +131,7 @@ Public Class CXPlmNetworking
 
             request.Method = requestVerb
 
-            request.ServerCertificateValidationCallback = Function(sender As Object, cert As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErr As System.Net.Security.SslPolicyErrors) sslPolicyErr = System.Net.Security.SslPolicyErrors.None
+            request.ServerCertificateValidationCallback = Function(sender As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErr As System.Net.Security.SslPolicyErrors) sslPolicyErr = System.Net.Security.SslPolicyErrors.None
 
             If Not String.IsNullOrEmpty(payload) Then
                 request.ContentType = contentType

@@ -198,7 +198,7 @@ Public Class FenraTraXSLTransformer
       Dim xsl As IO.StreamReader = New IO.StreamReader(m_XSLFullPath)
       Dim compiler = (New Processor()).NewXsltCompiler
       Dim baseU As String = IO.Path.GetDirectoryName(m_XSLFullPath)
-      compiler.BaseUri = New Uri(baseU + "\")
+      compiler.BaseUri = New Uri(baseU + IO.Path.DirectorySeparatorChar)
 
       compiler.ErrorList = errors
       Dim xmlTransformer As XsltTransformer = compiler.Compile(xsl).Load()
