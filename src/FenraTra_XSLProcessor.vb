@@ -15,16 +15,17 @@ Friend Module FenraTraSaxon
   ''' </summary>
   ''' <returns> if init was successful return true </returns>
   Public Function Init() As Boolean
-    Dim xsl As IO.StreamReader = New IO.StreamReader("C:\test.xsl")
-    Dim xml As IO.FileStream = New IO.FileStream("C:\test.xml", IO.FileMode.Open)
+    Using xsl As IO.StreamReader = New IO.StreamReader("C:\test.xsl"),
+          xml As IO.FileStream = New IO.FileStream("C:\test.xml", IO.FileMode.Open)
 
-    Dim strWriter As Serializer = New Serializer
-    m_pProcessor = New Processor()
-    m_pXsltCompiler = m_pProcessor.NewXsltCompiler()
-    Dim tranformer = m_pXsltCompiler.Compile(xsl).Load()
-    tranformer.SetInputStream(xml, New Uri("http://www.vendor.example"))
-    strWriter.SetOutputFile("C:\out.xml")
-    tranformer.Run(strWriter)
+      Dim strWriter As Serializer = New Serializer
+      m_pProcessor = New Processor()
+      m_pXsltCompiler = m_pProcessor.NewXsltCompiler()
+      Dim tranformer = m_pXsltCompiler.Compile(xsl).Load()
+      tranformer.SetInputStream(xml, New Uri("http://www.vendor.example"))
+      strWriter.SetOutputFile("C:\out.xml")
+      tranformer.Run(strWriter)
+    End Using
     Return True
   End Function
 
@@ -195,16 +196,17 @@ Public Class FenraTraXSLTransformer
       Dim tranformationTime As New Stopwatch
       tranformationTime.Reset()
       tranformationTime.Start()
-      Dim xsl As IO.StreamReader = New IO.StreamReader(m_XSLFullPath)
-      Dim compiler = (New Processor()).NewXsltCompiler
-      Dim baseU As String = IO.Path.GetDirectoryName(m_XSLFullPath)
-      compiler.BaseUri = New Uri(baseU + IO.Path.DirectorySeparatorChar)
+      Using xsl As IO.StreamReader = New IO.StreamReader(m_XSLFullPath)
+        Dim compiler = (New Processor()).NewXsltCompiler
+        Dim baseU As String = IO.Path.GetDirectoryName(m_XSLFullPath)
+        compiler.BaseUri = New Uri(baseU + IO.Path.DirectorySeparatorChar)
 
-      compiler.ErrorList = errors
-      Dim xmlTransformer As XsltTransformer = compiler.Compile(xsl).Load()
-      tranformationTime.Stop()
-      m_TransformationTime = tranformationTime.ElapsedMilliseconds
-      Return xmlTransformer
+        compiler.ErrorList = errors
+        Dim xmlTransformer As XsltTransformer = compiler.Compile(xsl).Load()
+        tranformationTime.Stop()
+        m_TransformationTime = tranformationTime.ElapsedMilliseconds
+        Return xmlTransformer
+      End Using
     Catch ex As IO.FileNotFoundException
       Throw ex
 
@@ -217,7 +219,7 @@ Public Class FenraTraXSLTransformer
           strexe += vbCrLf + item.ToString
         End If
       Next
-      Throw New Exception(strexe)
+      Throw New Exception(If(strexe, ex.Message), ex)
     End Try
   End Function
 
@@ -245,7 +247,7 @@ Public Class FenraTraXSLTransformer
           strexe += vbCrLf + item.ToString
         End If
       Next
-      Throw New Exception(strexe)
+      Throw New Exception(If(strexe, ex.Message), ex)
     End Try
   End Function
 

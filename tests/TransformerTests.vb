@@ -79,6 +79,15 @@ Public Class TransformerTests
     ex = Assert.Throws(Of Exception)(Function() New FenraTraXSLTransformer("key", New StringReader("<xsl:stylesheet")))
     Assert.Matches("[Ll]ine 1", ex.Message)
 
+    ' A failure that leaves the compiler's error list empty keeps its cause.
+    ex = Assert.Throws(Of Exception)(Function() New FenraTraXSLTransformer(IO.Path.Combine(m_Folder, "missing", "sheet.xsl"), False))
+    Assert.Contains("missing", Assert.IsType(Of DirectoryNotFoundException)(ex.InnerException).Message)
+    Assert.Equal(ex.InnerException.Message, ex.Message)
+    Dim closed As New StringReader(Sheet(""))
+    closed.Dispose()
+    ex = Assert.Throws(Of Exception)(Function() New FenraTraXSLTransformer("key", closed))
+    Assert.IsType(Of ObjectDisposedException)(ex.InnerException)
+
     Assert.Contains("aXSLFullPath is NULL", Assert.Throws(Of Exception)(Function() New FenraTraXSLTransformer("", False)).Message)
     Assert.Contains("aXSLKey is NULL", Assert.Throws(Of Exception)(Function() New FenraTraXSLTransformer("", New StringReader(""))).Message)
     Assert.Contains("aXSLStream is NULL", Assert.Throws(Of Exception)(Function() New FenraTraXSLTransformer("key", CType(Nothing, StringReader))).Message)
