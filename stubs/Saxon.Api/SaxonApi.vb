@@ -28,13 +28,12 @@ Public Class XsltCompiler
   ''' <summary>Receives one line for each compile error.</summary>
   Public Property ErrorList As IList
 
-  ''' <summary>Compiles the stylesheet and closes the reader once it is read.</summary>
+  ''' <summary>Compiles the stylesheet; the caller keeps and closes the reader.</summary>
   Public Function Compile(ByVal stylesheet As TextReader) As XsltExecutable
     Dim transform As New XslCompiledTransform
-    Dim readerSettings As New XmlReaderSettings With {.CloseInput = True}
     Dim baseText As String = If(BaseUri Is Nothing, "", BaseUri.AbsoluteUri)
     Try
-      Using reader As XmlReader = XmlReader.Create(stylesheet, readerSettings, baseText)
+      Using reader As XmlReader = XmlReader.Create(stylesheet, New XmlReaderSettings, baseText)
         transform.Load(reader, New XsltSettings(True, False), New XmlUrlResolver)
       End Using
     Catch ex As XsltException
